@@ -36,9 +36,7 @@ Public MustInherit Class DbTest
     End Sub
 
     Protected Function Rows(ByVal sqlstr As String) As DataTable
-        Rows = New DataTable
-        Dim objAdapter As New MySqlDataAdapter(sqlstr, objCnn)
-        objAdapter.Fill(Rows)
+        Rows = New POSMySQL.POSControl.CDBUtil().List(sqlstr, objCnn)
     End Function
 
     Protected Shared Function Ids(ByVal rsResult As DataTable, ByVal ColumnName As String) As String
