@@ -29,7 +29,8 @@ Module Program
         Dim objRequest As New FormRequest
         objRequest.Form("MaterialCostGroupIDUpdate") = NewCostGroupID.ToString
         For i As Integer = 3 To args.Length - 1
-            objRequest.Form(args(i).Split("=")(0)) = args(i).Substring(args(i).IndexOf("=") + 1)
+            Dim arrField As String() = args(i).Split("=", 2)
+            objRequest.Form(arrField(0)) = arrField(1)
         Next
         objCost.UpdateMaterialCost(objRequest, objCnn)
         Show("SetMaterialCost(" + NewCostGroupID.ToString + ")", objCost.SetMaterialCost(NewCostGroupID, 0, 0, 0, "", "", objCnn), "MaterialCode", "MaterialName", "MaterialPrice", "UnitLargeName")

@@ -156,13 +156,13 @@ Public Class MaterialCostTests
         Add("UnitRatio", 2, 51, 12)
     End Sub
 
-    Private Function Post(ByVal ParamArray Fields As String()) As String
+    Private Sub Post(ByVal ParamArray Fields As String())
         Dim objRequest As New FormRequest
         For i As Integer = 0 To Fields.Length - 1 Step 2
             objRequest.Form(Fields(i)) = Fields(i + 1)
         Next
-        Post = objCost.UpdateMaterialCost(objRequest, objCnn)
-    End Function
+        objCost.UpdateMaterialCost(objRequest, objCnn)
+    End Sub
 
     <Fact>
     Sub SetMaterialCostGivesPriceAndUnitOfThePeriod()
