@@ -72,6 +72,7 @@ Public Class CostClass
         sqlstr = " select a.MaterialID,IF(b.MaterialPrice is NULL,0,b.MaterialPrice) AS TotalPrice ,IF(b.UnitSmallRatio is NULL,1,b.UnitSmallRatio) AS TotalAmount,IF(c.MaterialPrice is NULL,0,c.MaterialPrice) AS BeginningPricePerUnit,IF(c.UnitSmallRatio is NULL,1,c.UnitSmallRatio) As BeginningAmount,1,IF(b.MaterialPrice is NULL,0,b.MaterialPrice) AS RecTotalPrice,IF(b.UnitSmallRatio is NULL,1,b.UnitSmallRatio) AS RecTotalAmount from Materials a left outer join MaterialCostTable b ON a.MaterialID=b.MaterialID AND b.MaterialCostGroupID=" + CurMonthCostGroupID.ToString + " left outer join MaterialCostTable c ON a.MaterialID=c.MaterialID AND c.MaterialCostGroupID=" + LastMonthCostGroupID.ToString
         objDB.sqlExecute("insert into " + TableName + sqlstr, objCnn)
         TestResult = TestResult + "<br>" + sqlstr
+        LastResultSet = TestResult
         MaterialStdCost = LastResultSet
     End Function
 
@@ -158,6 +159,7 @@ Public Class CostClass
             Dim UpdateDate As String = DateTimeUtil.CurrentDateTime
             objDB.sqlExecute("update MaterialCostGroup set UpdateDate=" + UpdateDate + " where MaterialCostGroupID=" + Request.Form("MaterialCostGroupIDUpdate").ToString, objCnn)
         End If
+        UpdateResult = TestResult
         UpdateMaterialCost = UpdateResult
     End Function
 
