@@ -37,8 +37,6 @@ Public Class CostClass
         Dim rsLastMonth As DataTable
         Dim LastMonthCostGroupID As Integer
         Dim sqlstr As String
-        Dim InsertSQL As New DataTable
-        Dim LastResultSet As String
         '========Step 1:Setup the Cost Group
         CurDate = "{ d '" + SelYear.ToString + "-" + SelMonth.ToString + "-1' }"
         If SelMonth = 1 Then
@@ -72,8 +70,7 @@ Public Class CostClass
         sqlstr = " select a.MaterialID,IF(b.MaterialPrice is NULL,0,b.MaterialPrice) AS TotalPrice ,IF(b.UnitSmallRatio is NULL,1,b.UnitSmallRatio) AS TotalAmount,IF(c.MaterialPrice is NULL,0,c.MaterialPrice) AS BeginningPricePerUnit,IF(c.UnitSmallRatio is NULL,1,c.UnitSmallRatio) As BeginningAmount,1,IF(b.MaterialPrice is NULL,0,b.MaterialPrice) AS RecTotalPrice,IF(b.UnitSmallRatio is NULL,1,b.UnitSmallRatio) AS RecTotalAmount from Materials a left outer join MaterialCostTable b ON a.MaterialID=b.MaterialID AND b.MaterialCostGroupID=" + CurMonthCostGroupID.ToString + " left outer join MaterialCostTable c ON a.MaterialID=c.MaterialID AND c.MaterialCostGroupID=" + LastMonthCostGroupID.ToString
         objDB.sqlExecute("insert into " + TableName + sqlstr, objCnn)
         TestResult = TestResult + "<br>" + sqlstr
-        LastResultSet = TestResult
-        MaterialStdCost = LastResultSet
+        MaterialStdCost = TestResult
     End Function
 
     Function GetProductLevel(ByVal ProductLevelID As Integer, ByVal objCnn As MySqlConnection) As DataTable
@@ -126,7 +123,6 @@ Public Class CostClass
     End Function
 
     Function UpdateMaterialCost(ByVal Request As Object, ByVal objCnn As MySqlConnection) As String
-        Dim UpdateResult As String
         Dim requestSet As System.Collections.Specialized.NameValueCollection = Request.Form
         Dim strEach As String
         Dim [each] As String
@@ -159,12 +155,10 @@ Public Class CostClass
             Dim UpdateDate As String = DateTimeUtil.CurrentDateTime
             objDB.sqlExecute("update MaterialCostGroup set UpdateDate=" + UpdateDate + " where MaterialCostGroupID=" + Request.Form("MaterialCostGroupIDUpdate").ToString, objCnn)
         End If
-        UpdateResult = TestResult
-        UpdateMaterialCost = UpdateResult
+        UpdateMaterialCost = TestResult
     End Function
 
     Function AddUpdateCostGroup(ByVal MaterialCostGroupID As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal StaffID As Integer, ByVal objCnn As MySqlConnection) As String
-        Dim sqlstr As String = ""
         Dim NewCostGroupID As Integer
         Dim CurrentDateTime As String = DateTimeUtil.CurrentDateTime
         If Trim(StartDate) <> "" And Trim(EndDate) <> "" Then
