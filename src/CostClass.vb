@@ -125,25 +125,25 @@ Public Class CostClass
     Function UpdateMaterialCost(ByVal Request As Object, ByVal objCnn As MySqlConnection) As String
         Dim requestSet As System.Collections.Specialized.NameValueCollection = Request.Form
         Dim strEach As String
-        Dim [each] As String
+        Dim FieldName As String
         Dim arrCtrAndId As String()
         Dim TestResult As String = "Test Result<br>"
-        For Each [each] In requestSet.AllKeys
-            arrCtrAndId = [each].Split(":")
+        For Each FieldName In requestSet.AllKeys
+            arrCtrAndId = FieldName.Split(":")
             If arrCtrAndId.Length = 2 Then
-                If arrCtrAndId(0) = "MaterialID" And IsNumeric(arrCtrAndId(1)) And IsNumeric(Request.Form([each])) And IsNumeric(Request.Form("MaterialCostGroupIDUpdate")) Then
+                If arrCtrAndId(0) = "MaterialID" And IsNumeric(arrCtrAndId(1)) And IsNumeric(Request.Form(FieldName)) And IsNumeric(Request.Form("MaterialCostGroupIDUpdate")) Then
                     Dim rsAlreadyHave As DataTable
                     rsAlreadyHave = objDB.List("select MaterialID from MaterialCostTable where MaterialID=" + arrCtrAndId(1) + " AND MaterialCostGroupID=" + Request.Form("MaterialCostGroupIDUpdate").ToString, objCnn)
                     Dim UnitIDName As String
                     UnitIDName = "MaterialUnit:" + arrCtrAndId(1)
                     If IsNumeric(Request.Form(UnitIDName)) Then
-                        Dim rsResult2 As DataTable
-                        rsResult2 = objDB.List("SELECT * FROM UnitRatio WHERE UnitLargeID=" + Request.Form(UnitIDName), objCnn)
+                        Dim rsUnitRatio As DataTable
+                        rsUnitRatio = objDB.List("SELECT * FROM UnitRatio WHERE UnitLargeID=" + Request.Form(UnitIDName), objCnn)
                         If rsAlreadyHave.Rows.Count = 0 Then
-                            strEach = "insert into MaterialCostTable (MaterialCostGroupID,MaterialID,SelectUnitLargeID,MaterialPrice,UnitSmallID,UnitSmallRatio) values (" + Request.Form("MaterialCostGroupIDUpdate").ToString + "," + arrCtrAndId(1) + "," + Request.Form(UnitIDName) + "," + Replace(Request.Form([each]), ",", "") + "," + rsResult2.Rows(0)("UnitSmallID").ToString + "," + rsResult2.Rows(0)("UnitSmallRatio").ToString + ")"
+                            strEach = "insert into MaterialCostTable (MaterialCostGroupID,MaterialID,SelectUnitLargeID,MaterialPrice,UnitSmallID,UnitSmallRatio) values (" + Request.Form("MaterialCostGroupIDUpdate").ToString + "," + arrCtrAndId(1) + "," + Request.Form(UnitIDName) + "," + Replace(Request.Form(FieldName), ",", "") + "," + rsUnitRatio.Rows(0)("UnitSmallID").ToString + "," + rsUnitRatio.Rows(0)("UnitSmallRatio").ToString + ")"
                             objDB.sqlExecute(strEach, objCnn)
                         Else
-                            strEach = "update MaterialCostTable set MaterialPrice=" + Replace(Request.Form([each]), ",", "") + ",SelectUnitLargeID=" + Request.Form(UnitIDName) + ",UnitSmallID=" + rsResult2.Rows(0)("UnitSmallID").ToString + ",UnitSmallRatio=" + rsResult2.Rows(0)("UnitSmallRatio").ToString + " where MaterialID=" + arrCtrAndId(1) + " AND MaterialCostGroupID=" + Request.Form("MaterialCostGroupIDUpdate").ToString
+                            strEach = "update MaterialCostTable set MaterialPrice=" + Replace(Request.Form(FieldName), ",", "") + ",SelectUnitLargeID=" + Request.Form(UnitIDName) + ",UnitSmallID=" + rsUnitRatio.Rows(0)("UnitSmallID").ToString + ",UnitSmallRatio=" + rsUnitRatio.Rows(0)("UnitSmallRatio").ToString + " where MaterialID=" + arrCtrAndId(1) + " AND MaterialCostGroupID=" + Request.Form("MaterialCostGroupIDUpdate").ToString
                             objDB.sqlExecute(strEach, objCnn)
                         End If
                         TestResult = TestResult + "<br>" + strEach
